@@ -72,7 +72,6 @@ Public Class CadastroEmailTests
 
     <Fact>
     Sub DispensaAColunaAssinatura()
-        Vazia()
         Sql("ALTER TABLE EML_CADASTRO_EMAIL DROP COLUMN CodAssinatura")
         Try
             Dim xCad = Cadastro(Modelo("T1", 10, 0, 7), Modelo("T2", 11))
