@@ -148,11 +148,6 @@ Public Class o77CadEmailCorpor
     Try
       ConectAndGetBDClasse()
 
-      If Not mEmailsCorpor Is Nothing Then
-        mEmailsCorpor = Nothing
-      End If
-      mEmailsCorpor = New Collection
-
       cSQL = "SELECT Descricao FROM EML_EMAIL_CORPORATIVO"
 
       cSQL = cSQL & " WHERE CodEmailCorp = ?"

@@ -28,6 +28,7 @@ Public Class EmailCorporTests
         Assert.Equal("s'x", xCad.Item(1).SenhaEmail)
         Assert.Equal("Conta d'A", xCad.BuscaDescricao("A1"))
         Assert.Equal("", xCad.BuscaDescricao("ZZ"))
+        Assert.Equal(1, xCad.Contador)
     End Sub
 
     <Fact>
