@@ -77,7 +77,7 @@ Public Class o77CadCadastroEmail
 #Region " BuscaChave "
     Private Function BuscaChave(ByVal pCodTipoEmail As String) As Boolean
 
-        Dim oRes As Recordset
+        Dim oRes As New Recordset
         Dim vRetBd As Boolean
         Dim vSQL As String = ""
 
@@ -423,7 +423,7 @@ Public Class o77CadCadastroEmail
 
 #Region " ExisteHabilitado "
     Public Function ExisteHabilitado(ByVal pInclusao As Boolean, ByVal pTipoEmail As Short, ByVal pCodTipoEmail As String) As Boolean
-        Dim ors As Recordset
+        Dim ors As New Recordset
         Dim vTotReg As Integer
         Dim vSQL As String = ""
 
@@ -453,18 +453,19 @@ Public Class o77CadCadastroEmail
                 vSQL = "SELECT * FROM EML_CADASTRO_EMAIL"
                 vSQL = vSQL & " WHERE "
                 vSQL = vSQL & " CodTipoEmail = '" & SqlTexto(pCodTipoEmail) & "'"
+                ors.Close()
                 ors = oCon.Execute(vSQL, , 0)
 
                 ' On edit, the count includes the row being edited if it is already enabled. With
-                ' exactly one match and the stored row having Habilitado = 0, that match is taken
-                ' to be this row, so the result is False. Two or more enabled rows always give
+                ' exactly one match and the stored row having Habilitado = 0 and this type, that
+                ' match is this row, so the result is False. Two or more enabled rows always give
                 ' True.
                 Select Case vTotReg
                     Case 0
                         ExisteHabilitado = False
 
                     Case 1
-                        If ors.Fields("Habilitado").Value = 0 Then
+                        If ors.Fields("Habilitado").Value = 0 And ors.Fields("TipoEmail").Value = pTipoEmail Then
                             ExisteHabilitado = False
                         Else
                             ExisteHabilitado = True

@@ -100,6 +100,21 @@ Public Class CadastroEmailTests
         Assert.False(xCad.ExisteHabilitado(False, 10, "T1"))
         Assert.True(xCad.ExisteHabilitado(False, 10, "T2"))
         Assert.True(xCad.ExisteHabilitado(False, 11, "T3"))
+        ' T3 is enabled under type 11; moving it to type 10 clashes with T1.
+        Assert.True(xCad.ExisteHabilitado(False, 10, "T3"))
+    End Sub
+
+    <Fact>
+    Sub MostraOErroDoBanco()
+        Dim xCad = Cadastro()
+        Sql("ALTER TABLE EML_CADASTRO_EMAIL RENAME TO EML_CADASTRO_EMAIL_X")
+        Try
+            ' 42P01: the table does not exist.
+            Assert.Contains("BuscaChave: 42P01", Assert.Throws(Of Exception)(Sub() xCad.Inclui(Modelo("T1", 10))).Message)
+            Assert.Contains("ExisteHabilitado: 42P01", Assert.Throws(Of Exception)(Function() xCad.ExisteHabilitado(True, 10, "T1")).Message)
+        Finally
+            Sql("ALTER TABLE EML_CADASTRO_EMAIL_X RENAME TO EML_CADASTRO_EMAIL")
+        End Try
     End Sub
 
 End Class
