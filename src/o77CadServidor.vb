@@ -390,6 +390,7 @@ Public Class o77CadServidor
                 xSql += " AND Abrangencia = " & pAbragencia
                 xSql += " AND (CodEmpresa = '000' OR CodEmpresa = '" & EscapaSQL(mCodEmpresa) & "')"
 
+                xRs.Close()
                 xRs = oCon.Execute(xSql, , 0)
 
                 Select Case xTotReg
