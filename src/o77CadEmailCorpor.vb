@@ -75,7 +75,7 @@ Public Class o77CadEmailCorpor
     Catch ex As Exception
       Throw New Exception(ctObj & "BuscaChave: " & ex.Message & " " & vbNewLine & ex.StackTrace)
     Finally
-      If rs.State <> 0 Then rs.Close()
+      If rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
       rs = Nothing
       cmd = Nothing
     End Try
@@ -84,7 +84,7 @@ Public Class o77CadEmailCorpor
   Public Sub Carrega(pCodEmailCorp As String)
     Dim rs As ADODB.Recordset = New ADODB.Recordset
     Dim cmd As New ADODB.Command
-    Dim mEmailCorp As o77EmailCorpor
+    Dim oEmailCorp As o77EmailCorpor
     Dim cSQL As String = ""
 
 
@@ -116,15 +116,15 @@ Public Class o77CadEmailCorpor
 
       Do While Not rs.EOF
 
-        mEmailCorp = New o77EmailCorpor
+        oEmailCorp = New o77EmailCorpor
 
 
-        mEmailCorp.CodEmailCorp = "" & rs.Fields("CodEmailCorp").Value
-        mEmailCorp.Descricao = "" & rs.Fields("Descricao").Value
-        mEmailCorp.EmailCorporativo = "" & rs.Fields("EmailCorporativo").Value
-        mEmailCorp.SenhaEmail = "" & rs.Fields("SenhaEmail").Value
+        oEmailCorp.CodEmailCorp = "" & rs.Fields("CodEmailCorp").Value
+        oEmailCorp.Descricao = "" & rs.Fields("Descricao").Value
+        oEmailCorp.EmailCorporativo = "" & rs.Fields("EmailCorporativo").Value
+        oEmailCorp.SenhaEmail = "" & rs.Fields("SenhaEmail").Value
 
-        mEmailsCorpor.Add(mEmailCorp)
+        mEmailsCorpor.Add(oEmailCorp)
 
         rs.MoveNext()
       Loop
@@ -132,7 +132,7 @@ Public Class o77CadEmailCorpor
     Catch ex As Exception
       Throw New Exception(ctObj & "Carrega: " & ex.Message & " " & vbNewLine & ex.StackTrace)
     Finally
-      If rs.State <> 0 Then rs.Close()
+      If rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
       rs = Nothing
       cmd = Nothing
     End Try
@@ -141,7 +141,6 @@ Public Class o77CadEmailCorpor
 
     Dim rs As ADODB.Recordset = New ADODB.Recordset
     Dim cmd As New ADODB.Command
-    Dim mEmailCorp As o77EmailCorpor
     Dim cSQL As String = ""
 
 
@@ -162,9 +161,6 @@ Public Class o77CadEmailCorpor
       End With
 
       If Not rs.EOF Then
-
-        mEmailCorp = New o77EmailCorpor
-
         BuscaDescricao = rs.Fields("Descricao").Value
       Else
         BuscaDescricao = ""
@@ -174,7 +170,7 @@ Public Class o77CadEmailCorpor
     Catch ex As Exception
       Throw New Exception(ctObj & "BuscaDescricao: " & ex.Message & " " & vbNewLine & ex.StackTrace)
     Finally
-      If rs.State <> 0 Then rs.Close()
+      If rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
       rs = Nothing
       cmd = Nothing
     End Try
@@ -275,18 +271,15 @@ Public Class o77CadEmailCorpor
 
     Dim cSQL As String = ""
     Dim cmd As New ADODB.Command
-    Dim mObj As o77EmailCorpor
 
     Try
       ConectAndGetBDClasse()
 
-      mObj = pObjeto
       cSQL = "DELETE FROM EML_EMAIL_CORPORATIVO"
 
       cSQL = cSQL & " WHERE CodEmailCorp = ?"
       cmd.Parameters.Append(cmd.CreateParameter("codigo", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput,
-                                                Math.Max(1, Len(mObj.CodEmailCorp)), "" & mObj.CodEmailCorp))
-      mObj = Nothing
+                                                Math.Max(1, Len(pObjeto.CodEmailCorp)), "" & pObjeto.CodEmailCorp))
 
       With cmd
         .CommandType = ADODB.CommandTypeEnum.adCmdText
@@ -372,32 +365,32 @@ Public Class o77CadEmailCorpor
 
   Private Sub ConectAndGetBDClasse()
 
-    Dim cConnString As String = ""
+    Dim cDBMS As String = ""
     Dim cSQL As String = ""
 
-    If oCon.State = 0 Then
+    If oCon.State = ADODB.ObjectStateEnum.adStateClosed Then
       oCon.Open()
     End If
 
-    cConnString = oCon.Properties("DBMS Name").Value
+    cDBMS = oCon.Properties("DBMS Name").Value
 
-    If cConnString.ToUpper.Contains("ACCESS") Then
+    If cDBMS.ToUpper.Contains("ACCESS") Then
       mBDClasse = 0
 
-    ElseIf cConnString.ToUpper.Contains("ORACLE") Then
+    ElseIf cDBMS.ToUpper.Contains("ORACLE") Then
       mBDClasse = 1
       cSQL = "ALTER SESSION Set NLS_DATE_FORMAT='DD-MM-YYYY'"
       oCon.Execute(cSQL)
 
-    ElseIf cConnString.ToUpper.Contains("SQL SERVER") Or cConnString.ToUpper.Contains("SQLSERVER") Then
+    ElseIf cDBMS.ToUpper.Contains("SQL SERVER") Or cDBMS.ToUpper.Contains("SQLSERVER") Then
       mBDClasse = 2
 
-    ElseIf cConnString.ToUpper.Contains("POSTGRES") Then
+    ElseIf cDBMS.ToUpper.Contains("POSTGRES") Then
       mBDClasse = 3
       cSQL = "Set DateStyle='European'"
       oCon.Execute(cSQL)
 
-    ElseIf cConnString.ToUpper.Contains("HANA") Or cConnString.ToUpper.Contains("HDB") Or cConnString.ToUpper.Contains("B1") Then
+    ElseIf cDBMS.ToUpper.Contains("HANA") Or cDBMS.ToUpper.Contains("HDB") Or cDBMS.ToUpper.Contains("B1") Then
       mBDClasse = 4
     Else
       Throw New Exception("Falha ao conectar ao banco de dados. Verifique o BancoAntual e a CnxString no .config")
