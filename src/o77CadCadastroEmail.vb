@@ -78,7 +78,6 @@ Public Class o77CadCadastroEmail
     Private Function BuscaChave(ByVal pCodTipoEmail As String) As Boolean
 
         Dim oRes As New Recordset
-        Dim vRetBd As Boolean
         Dim vSQL As String = ""
 
         Try
@@ -92,12 +91,10 @@ Public Class o77CadCadastroEmail
 
 
             If oRes.EOF Then
-                vRetBd = False
+                BuscaChave = False
             Else
-                vRetBd = True
+                BuscaChave = True
             End If
-
-            BuscaChave = vRetBd
 
 
         Catch e As Exception
@@ -106,7 +103,7 @@ Public Class o77CadCadastroEmail
 
         Finally
 
-            If oRes.State <> 0 Then oRes.Close()
+            If oRes.State <> ADODB.ObjectStateEnum.adStateClosed Then oRes.Close()
             oRes = Nothing
 
         End Try
@@ -184,7 +181,7 @@ Public Class o77CadCadastroEmail
             Throw New Exception(ctObj & "Carrega: " & e.Message & " " & vbCrLf & e.StackTrace)
 
         Finally
-            If oRes.State <> 0 Then oRes.Close()
+            If oRes.State <> ADODB.ObjectStateEnum.adStateClosed Then oRes.Close()
             oRes = Nothing
 
         End Try
@@ -251,7 +248,7 @@ Public Class o77CadCadastroEmail
 
         Finally
 
-            If oRes.State <> 0 Then oRes.Close()
+            If oRes.State <> ADODB.ObjectStateEnum.adStateClosed Then oRes.Close()
             oRes = Nothing
 
         End Try
@@ -482,11 +479,9 @@ Public Class o77CadCadastroEmail
             Throw New Exception(ctObj & "ExisteHabilitado: " & e.Message & " " & vbCrLf & e.StackTrace)
 
         Finally
-            If ors.State <> 0 Then ors.Close()
+            If ors.State <> ADODB.ObjectStateEnum.adStateClosed Then ors.Close()
             ors = Nothing
         End Try
-
-        ExisteHabilitado = ExisteHabilitado
 
     End Function
 #End Region
@@ -535,8 +530,8 @@ Public Class o77CadCadastroEmail
             ConectAndGetBDClasse()
 
             ' Only whether this query succeeds matters; its rows are never read.
-            Dim pSql As String = "SELECT " & pColuna & " FROM " & pTabela
-            oDs = oCon.Execute(pSql, , 0)
+            Dim vSQL As String = "SELECT " & pColuna & " FROM " & pTabela
+            oDs = oCon.Execute(vSQL, , 0)
 
             Return True
 
@@ -544,7 +539,7 @@ Public Class o77CadCadastroEmail
             Return False
 
         Finally
-            If oDs.State <> 0 Then oDs.Close()
+            If oDs.State <> ADODB.ObjectStateEnum.adStateClosed Then oDs.Close()
         End Try
     End Function
 #End Region
