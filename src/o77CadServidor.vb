@@ -70,7 +70,7 @@ Public Class o77CadServidor
     Default Public ReadOnly Property Item(ByVal pIndice As Short) As o77Servidor
         Get
             ' VB Collection indices start at 1, so Item(1) is the first server loaded.
-            Item = CType(mServidores.Item(pIndice), o77Servidor)
+            Item = mServidores.Item(pIndice)
         End Get
     End Property
     ' propriedade de entrada, deve ser setada como 1 para habilitar primeiro o First primeiro recordset
@@ -209,7 +209,6 @@ Public Class o77CadServidor
         ' Left unassigned so the Finally block can tell that Execute failed before a recordset
         ' existed.
         Dim xRs As Recordset
-        Dim obj As o77Servidor
         Try
             ConectAndGetBDClasse()
 
@@ -228,7 +227,7 @@ Public Class o77CadServidor
 
             If Not xRs.EOF Then
 
-                obj = New o77Servidor() With {
+                Return New o77Servidor() With {
                     .CodServidor = "" & xRs.Fields("CodServidor").Value,
                     .Descricao = "" & xRs.Fields("Descricao").Value,
                     .Abrangencia = 0 & xRs.Fields("Abrangencia").Value,
@@ -239,8 +238,6 @@ Public Class o77CadServidor
                     .Porta = "" & xRs.Fields("Porta").Value,
                     .SSL = 0 & xRs.Fields("SSL").Value
                 }
-
-                Return obj
 
             Else
 
@@ -498,23 +495,23 @@ Public Class o77CadServidor
     ''' </summary>
     Private Sub ConectAndGetBDClasse()
 
-        Dim xDriver As String = ""
+        Dim xDBMS As String = ""
         Dim xSQL As String = ""
 
         If oCon.State = ObjectStateEnum.adStateClosed Then
             oCon.Open()
         End If
 
-        xDriver = oCon.Properties("DBMS Name").Value
+        xDBMS = oCon.Properties("DBMS Name").Value
 
         '0 Access , 1 Oracle , 2 SQL Server , 3 PostgreSQL , 4 HANA
 
-        If xDriver.ToUpper.Contains("ACCESS") Then
+        If xDBMS.ToUpper.Contains("ACCESS") Then
 
             mBDClasse = 0
             Return
 
-        ElseIf xDriver.ToUpper.Contains("ORACLE") Then
+        ElseIf xDBMS.ToUpper.Contains("ORACLE") Then
 
             mBDClasse = 1
 
@@ -524,13 +521,13 @@ Public Class o77CadServidor
             oCon.Execute(xSQL)
             Return
 
-        ElseIf xDriver.ToUpper.Contains("SQL SERVER") Or xDriver.ToUpper.Contains("SQLSERVER") Then
+        ElseIf xDBMS.ToUpper.Contains("SQL SERVER") Or xDBMS.ToUpper.Contains("SQLSERVER") Then
 
             mBDClasse = 2
 
             Return
 
-        ElseIf xDriver.ToUpper.Contains("POSTGRES") Then
+        ElseIf xDBMS.ToUpper.Contains("POSTGRES") Then
 
             mBDClasse = 3
 
@@ -540,8 +537,8 @@ Public Class o77CadServidor
             oCon.Execute(xSQL)
             Return
 
-        ElseIf xDriver.ToUpper.Contains("HANA") Or xDriver.ToUpper.Contains("HDB") Or
-        xDriver.ToUpper.Contains("B1") Then
+        ElseIf xDBMS.ToUpper.Contains("HANA") Or xDBMS.ToUpper.Contains("HDB") Or
+        xDBMS.ToUpper.Contains("B1") Then
 
             mBDClasse = 4
 
